@@ -143,7 +143,7 @@ Module EstrazioneDati32Bit
         OpenConnDati = True
 
         Try
-            conDati = New SqlConnection(msConnStringAnag)
+            conDati = New SqlConnection(msConnStringDati)
             conDati.Open()
 
         Catch ex As Exception
@@ -2112,7 +2112,7 @@ Module EstrazioneDati32Bit
 
     ''' <summary>
     ''' With NomeFileRic set, only that file is read. Otherwise every file in DirIn ending in
-    ''' lower-case .txt is read. The process ends afterwards either way.
+    ''' lower-case .txt is read.
     ''' </summary>
     Public Sub Esporta()
 
@@ -2161,8 +2161,6 @@ Module EstrazioneDati32Bit
             File.CreateText(sNomeFileFine)
 
         End If
-
-        End
 
     End Sub
 

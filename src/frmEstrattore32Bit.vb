@@ -10,8 +10,8 @@ Public Class frmEstrattore32Bit
         ' Switched off first so the export runs only once.
         Timer1.Enabled = False
         Try
-            EstrazioneDati32Bit.ScriviLog("Inizio Attività")
             EstrazioneDati32Bit.LeggiImpostazioni()
+            EstrazioneDati32Bit.ScriviLog("Inizio Attività")
             EstrazioneDati32Bit.VerificaVersione()
             EstrazioneDati32Bit.Esporta()
             EstrazioneDati32Bit.ScriviLog("Fine Attività")
