@@ -2180,15 +2180,15 @@ Module EstrazioneDati32Bit
         Try
             sFileLog = ConfigurationManager.AppSettings("FileLog")
 
-            ' The catalog and login are appended to the configured text, so each configured
-            ' connection string must end with a semicolon.
-            msConnStringAnag = ConfigurationManager.AppSettings("ConnectionString") & "Initial Catalog=REM_Anagrafica;User ID=sa;Password=YOUR_PASSWORD"
+            ' The catalog is appended to the configured text, which holds the server and login,
+            ' so each configured connection string must end with a semicolon.
+            msConnStringAnag = ConfigurationManager.AppSettings("ConnectionString") & "Initial Catalog=REM_Anagrafica"
 
-            msConnStringDati = ConfigurationManager.AppSettings("ConnectionStringDati") & "Initial Catalog=REM_Anagrafica;User ID=sa;Password=YOUR_PASSWORD"
+            msConnStringDati = ConfigurationManager.AppSettings("ConnectionStringDati") & "Initial Catalog=REM_Anagrafica"
 
-            msConnStringDatiH = ConfigurationManager.AppSettings("ConnectionStringDatiH") & "Initial Catalog=REM_Anagrafica;User ID=sa;Password=YOUR_PASSWORD"
+            msConnStringDatiH = ConfigurationManager.AppSettings("ConnectionStringDatiH") & "Initial Catalog=REM_Anagrafica"
 
-            msConnStringDatiO = ConfigurationManager.AppSettings("ConnectionStringDatiO") & "Initial Catalog=REM_Anagrafica;User ID=sa;Password=YOUR_PASSWORD"
+            msConnStringDatiO = ConfigurationManager.AppSettings("ConnectionStringDatiO") & "Initial Catalog=REM_Anagrafica"
 
             Dim sNomeFileCfg As String
 
