@@ -541,7 +541,7 @@ Module EstrazioneDati32Bit
 
                     ' An empty file means the sensor was found but has no rows in the range. A
                     ' sensor not found in the registry gets no file at all.
-                    File.Create(sFileOut)
+                    File.Create(sFileOut).Close()
 
                 End If
 
@@ -604,6 +604,8 @@ Module EstrazioneDati32Bit
             SQL_Sens = SQL_Sens & " and A.idSensore = @IdSensore"
 
             Dim sDB, sTabella, sIdperiodo, sIdOperatore, sIdFunzione, sFrequenza, sIdTipoSensore, sIdTipoStazione As String
+
+            Dim objSW As StreamWriter = Nothing
 
             'qui cerco il sensore/funzione sulle "real time"
 
@@ -996,8 +998,6 @@ Module EstrazioneDati32Bit
 
                         Riga = ""
 
-                        Dim objSW As StreamWriter
-
                         objSW = New StreamWriter(sFileOut, True)
 
 
@@ -1043,7 +1043,7 @@ Module EstrazioneDati32Bit
 
                     Else
 
-                        File.Create(sFileOut)
+                        File.Create(sFileOut).Close()
 
                     End If
 
@@ -1056,6 +1056,14 @@ Module EstrazioneDati32Bit
             Catch db_er As Exception
 
                 ScriviLog(db_er.Message)
+
+                ' Whatever the error left open is closed, so that the next requests can use the
+                ' connections and the output file.
+                If objSW IsNot Nothing Then objSW.Close()
+
+                If Dr IsNot Nothing Then Dr.Close()
+
+                If Dr2 IsNot Nothing Then Dr2.Close()
 
             End Try
 
@@ -1111,6 +1119,8 @@ Module EstrazioneDati32Bit
                     End If
 
                     Dim sDB As String, sTabella As String, sIdperiodo As String, sIdOperatore As String, sIdFunzione As String, sFrequenza As String, sIdTipoSensore As String, sIdTipoStazione As String
+
+                    Dim objSW As StreamWriter = Nothing
 
                     Try
 
@@ -1363,8 +1373,6 @@ Module EstrazioneDati32Bit
 
                                 Riga = ""
 
-                                Dim objSW As StreamWriter
-
                                 objSW = New StreamWriter(sFileOut, True)
 
                                 Do While Dr.Read
@@ -1409,7 +1417,7 @@ Module EstrazioneDati32Bit
 
                             Else
 
-                                File.Create(sFileOut)
+                                File.Create(sFileOut).Close()
 
                             End If
 
@@ -1426,6 +1434,14 @@ Module EstrazioneDati32Bit
                     Catch db_er As Exception
 
                         ScriviLog(db_er.Message)
+
+                        ' Whatever the error left open is closed, so that the next requests can use
+                        ' the connections and the output file.
+                        If objSW IsNot Nothing Then objSW.Close()
+
+                        If Dr IsNot Nothing Then Dr.Close()
+
+                        If Dr2 IsNot Nothing Then Dr2.Close()
 
                     End Try
 
@@ -1463,6 +1479,8 @@ Module EstrazioneDati32Bit
                     End If
 
                     Dim sDB As String, sTabella As String, sIdperiodo As String, sIdOperatore As String, sIdFunzione As String, sFrequenza As String, sIdTipoSensore As String, sIdTipoStazione As String
+
+                    Dim objSW As StreamWriter = Nothing
 
                     'qui comincio a guardare se ho i dati nelle tabelle dei rilevati orari
 
@@ -1632,8 +1650,6 @@ Module EstrazioneDati32Bit
 
                                 Riga = ""
 
-                                Dim objSW As StreamWriter
-
                                 objSW = New StreamWriter(sFileOut, True)
 
 
@@ -1679,7 +1695,7 @@ Module EstrazioneDati32Bit
 
                             Else
 
-                                File.Create(sFileOut)
+                                File.Create(sFileOut).Close()
 
                             End If
 
@@ -1696,6 +1712,14 @@ Module EstrazioneDati32Bit
                     Catch db_er As Exception
 
                         ScriviLog(db_er.Message)
+
+                        ' Whatever the error left open is closed, so that the next requests can use
+                        ' the connections and the output file.
+                        If objSW IsNot Nothing Then objSW.Close()
+
+                        If Dr IsNot Nothing Then Dr.Close()
+
+                        If Dr2 IsNot Nothing Then Dr2.Close()
 
                     End Try
 
@@ -1754,6 +1778,9 @@ Module EstrazioneDati32Bit
             Catch db_er As Exception
 
                 ScriviLog(db_er.Message)
+
+                ' The registry reader is closed, so that the next requests can use the connection.
+                If Dr2 IsNot Nothing Then Dr2.Close()
 
                 Exit Sub
 
@@ -1819,6 +1846,9 @@ Module EstrazioneDati32Bit
             Catch db_er As Exception
 
                 ScriviLog(db_er.Message)
+
+                ' The registry reader is closed, so that the next requests can use the connection.
+                If Dr2 IsNot Nothing Then Dr2.Close()
 
                 Exit Sub
 
@@ -2038,6 +2068,8 @@ Module EstrazioneDati32Bit
     ''' </summary>
     Public Sub LetturaParametri(ByVal sNomeFile As String)
 
+        Dim objSR As StreamReader = Nothing
+
         Try
 
             If OpenConnAnag() Then
@@ -2047,8 +2079,6 @@ Module EstrazioneDati32Bit
                 OpenConnDatiH()
 
                 OpenConnDatiO()
-
-                Dim objSR As StreamReader
 
                 Dim Linea As String
 
@@ -2074,13 +2104,9 @@ Module EstrazioneDati32Bit
 
                 Loop Until objSR.EndOfStream
 
+                objSR.Close()
+
                 objSR = Nothing
-
-                CloseConnDati()
-
-                CloseConnDatiH()
-
-                CloseConnDatiO()
 
                 If bErr Then MessageBox.Show("Segnalazione errori, aprire il file di log per dettagli", "Messaggio")
 
@@ -2097,9 +2123,17 @@ Module EstrazioneDati32Bit
 
         Finally
 
-            ' Only the registry connection is closed in every case. The others are closed on the
-            ' normal path above.
+            ' Every connection is closed in every case, and the request file too when an error
+            ' left it open.
+            If objSR IsNot Nothing Then objSR.Close()
+
             CloseConnAnag()
+
+            CloseConnDati()
+
+            CloseConnDatiH()
+
+            CloseConnDatiO()
 
         End Try
 
