@@ -24,11 +24,11 @@ Module EstrazioneDati32Bit
     Private sStatoDato, sValoreDatoInvalido, sSerieOriginale As String
     Private nIdFunzione As Integer
     Private sDatiInvalidi As String
-    Private sRiempiBuchi As String
+    Private sValoreRiempiBuchi As String
     ''' <summary>
     ''' "S" multiplies values by REM_Anagrafica.dbo.cp_convFatt for the sensor before rounding.
     ''' </summary>
-    Private nMisuraPubblica As String
+    Private sMisuraPubblica As String
     Private sFileLog As String
     ''' <summary>
     ''' Must equal the latest Versione row in EstrattoreProfondoVersioni, or VerificaVersione ends
@@ -431,7 +431,7 @@ Module EstrazioneDati32Bit
 
                         SQL = "select distinct convert(varchar, Data, 121) as data, "
 
-                        If nMisuraPubblica = "S" Then
+                        If sMisuraPubblica = "S" Then
 
                             SQL = SQL & "isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
                         Else
@@ -859,7 +859,7 @@ Module EstrazioneDati32Bit
 
                                 SQL = "select distinct convert(varchar, Data, 121) as data, "
 
-                                If nMisuraPubblica = "S" Then
+                                If sMisuraPubblica = "S" Then
 
                                     SQL = SQL & "isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
                                 Else
@@ -888,7 +888,7 @@ Module EstrazioneDati32Bit
 
                                 SQL = "select distinct convert(varchar, Data, 121) as data, "
 
-                                If nMisuraPubblica = "S" Then
+                                If sMisuraPubblica = "S" Then
 
                                     SQL = SQL & "isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
@@ -916,7 +916,7 @@ Module EstrazioneDati32Bit
 
                                 SQL = "select distinct convert(varchar, A.Data, 121) as data, "
 
-                                If nMisuraPubblica = "S" Then
+                                If sMisuraPubblica = "S" Then
 
                                     SQL = SQL & "isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
@@ -956,7 +956,7 @@ Module EstrazioneDati32Bit
 
                                 SQL = "select distinct convert(varchar, A.Data, 121) as data, "
 
-                                If nMisuraPubblica = "S" Then
+                                If sMisuraPubblica = "S" Then
 
                                     SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
@@ -1226,7 +1226,7 @@ Module EstrazioneDati32Bit
 
                                     If nIdFunzione = 12 Then
 
-                                        If nMisuraPubblica = "S" Then
+                                        If sMisuraPubblica = "S" Then
 
                                             ' Funzione 12: max over all rows of the same day, then
                                             ' distinct collapses them. For example, hourly 3.2,
@@ -1241,7 +1241,7 @@ Module EstrazioneDati32Bit
 
                                     ElseIf nIdFunzione = 13 Then
 
-                                        If nMisuraPubblica = "S" Then
+                                        If sMisuraPubblica = "S" Then
 
                                             ' Funzione 13: same shape as 12 but with the daily
                                             ' minimum, so the example above gives 3.2.
@@ -1257,7 +1257,7 @@ Module EstrazioneDati32Bit
                                         ' day only.
                                         SQL = "select A1.idSensore, convert(varchar,Data,111)  as Data,"
 
-                                        If nMisuraPubblica = "S" Then
+                                        If sMisuraPubblica = "S" Then
 
                                             SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), A1.Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, "
 
@@ -1308,7 +1308,7 @@ Module EstrazioneDati32Bit
 
                                     If nIdFunzione = 12 Then
 
-                                        If nMisuraPubblica = "S" Then
+                                        If sMisuraPubblica = "S" Then
 
                                             SQL = SQL & "  select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal (18, " & nTipoOnda & "),  max(Valore*REM_Anagrafica.dbo.cp_convFatt(@IdSensore)) over(partition by convert(varchar,Data,111))) , -9999) as Valore,"
 
@@ -1318,7 +1318,7 @@ Module EstrazioneDati32Bit
 
                                     ElseIf nIdFunzione = 13 Then
 
-                                        If nMisuraPubblica = "S" Then
+                                        If sMisuraPubblica = "S" Then
                                             SQL = SQL & "  select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal (18, " & nTipoOnda & "),  min(Valore*REM_Anagrafica.dbo.cp_convFatt(@IdSensore)) over(partition by convert(varchar,Data,111))) , -9999) as Valore,"
 
                                         Else
@@ -1328,7 +1328,7 @@ Module EstrazioneDati32Bit
                                     Else
                                         SQL = SQL & "select A1.idSensore, convert(varchar,Data,111)  as Data,"
 
-                                        If nMisuraPubblica = "S" Then
+                                        If sMisuraPubblica = "S" Then
                                             SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), A1.Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, "
                                         Else
                                             SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, "
@@ -1581,7 +1581,7 @@ Module EstrazioneDati32Bit
 
                                     SQL = "select distinct convert(varchar, Data, 121) as data, "
 
-                                    If nMisuraPubblica = "S" Then
+                                    If sMisuraPubblica = "S" Then
 
                                         SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
@@ -1603,7 +1603,7 @@ Module EstrazioneDati32Bit
 
                                     SQL = "select distinct convert(varchar, A.Data, 121) as data, "
 
-                                    If nMisuraPubblica = "S" Then
+                                    If sMisuraPubblica = "S" Then
 
                                         SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
@@ -1928,7 +1928,7 @@ Module EstrazioneDati32Bit
 
                     SQL = "select distinct convert(varchar, A.Data, 121) as data, "
 
-                    If nMisuraPubblica = "S" Then
+                    If sMisuraPubblica = "S" Then
 
                         SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
@@ -1960,7 +1960,7 @@ Module EstrazioneDati32Bit
 
                     SQL = "select distinct convert(varchar, A.Data, 121) as data,"
 
-                    If nMisuraPubblica = "S" Then
+                    If sMisuraPubblica = "S" Then
 
                         SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
@@ -2246,11 +2246,11 @@ Module EstrazioneDati32Bit
                     ' therefore also becomes "N".
                     If RiempiBuchi = Nothing Then RiempiBuchi = "N"
 
-                    sRiempiBuchi = objXmlDocPars.SelectSingleNode("//Parametri/par[./@Nome='ValoreRiempiBuchi']/@Valore").Value
+                    sValoreRiempiBuchi = objXmlDocPars.SelectSingleNode("//Parametri/par[./@Nome='ValoreRiempiBuchi']/@Valore").Value
 
                     ' The fill value is converted with the machine's culture, so a decimal must
                     ' use that culture's separator. When it is left empty, fValoreBuchi stays 0.
-                    If sRiempiBuchi <> Nothing Then fValoreBuchi = objXmlDocPars.SelectSingleNode("//Parametri/par[./@Nome='ValoreRiempiBuchi']/@Valore").Value
+                    If sValoreRiempiBuchi <> Nothing Then fValoreBuchi = objXmlDocPars.SelectSingleNode("//Parametri/par[./@Nome='ValoreRiempiBuchi']/@Valore").Value
 
                     sStatoDato = objXmlDocPars.SelectSingleNode("//Parametri/par[./@Nome='StatoDato']/@Valore").Value
 
@@ -2280,7 +2280,7 @@ Module EstrazioneDati32Bit
 
                         ' Without a fill value, invalid rows would be written as 0, the default of
                         ' fValoreBuchi.
-                        If sRiempiBuchi = Nothing Then
+                        If sValoreRiempiBuchi = Nothing Then
 
                             ScriviLog("Errore in configurazione: richiesti i dati invalidi senza colonna di stato ma senza specificare un valore per RiempiBuchi")
 
@@ -2300,7 +2300,7 @@ Module EstrazioneDati32Bit
 
                     End If
 
-                    nMisuraPubblica = objXmlDocPars.SelectSingleNode("//Parametri/par[./@Nome='MisuraPubblica']/@Valore").Value
+                    sMisuraPubblica = objXmlDocPars.SelectSingleNode("//Parametri/par[./@Nome='MisuraPubblica']/@Valore").Value
 
 
                 Catch ex As Exception
