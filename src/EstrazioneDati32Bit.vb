@@ -2250,7 +2250,7 @@ Module EstrazioneDati32Bit
 
                     ' The fill value is converted with the machine's culture, so a decimal must
                     ' use that culture's separator. When it is left empty, fValoreBuchi stays 0.
-                    If sValoreRiempiBuchi <> Nothing Then fValoreBuchi = objXmlDocPars.SelectSingleNode("//Parametri/par[./@Nome='ValoreRiempiBuchi']/@Valore").Value
+                    If sValoreRiempiBuchi <> Nothing Then fValoreBuchi = sValoreRiempiBuchi
 
                     sStatoDato = objXmlDocPars.SelectSingleNode("//Parametri/par[./@Nome='StatoDato']/@Valore").Value
 
