@@ -399,29 +399,29 @@ Module EstrazioneDati32Bit
                     ' 12.46 becomes 12, and types 161/162/181/182 get 3. The sensor-type tests
                     ' come before the station test, so a type 10 sensor at station type 5 still
                     ' gets 6.
-                    Dim nTipoOnda As Integer
+                    Dim nDecimali As Integer
 
                     'Qui gestisco il caso delle misure , decidere come gestire
 
                     If sIdTipoSensore = 161 Or sIdTipoSensore = 162 Or sIdTipoSensore = 181 Or sIdTipoSensore = 182 Then
 
-                        nTipoOnda = 3
+                        nDecimali = 3
 
                     ElseIf sIdTipoSensore = 164 Or sIdTipoSensore = 183 Then
 
-                        nTipoOnda = 2
+                        nDecimali = 2
 
                     ElseIf sIdTipoStazione = 5 Then
 
-                        nTipoOnda = 6 'aerosol pm10
+                        nDecimali = 6 'aerosol pm10
 
                     ElseIf sIdTipoSensore = 10 Then
 
-                        nTipoOnda = 0 'pluviometri
+                        nDecimali = 0 'pluviometri
 
                     Else
 
-                        nTipoOnda = 1
+                        nDecimali = 1
 
                     End If
 
@@ -433,9 +433,9 @@ Module EstrazioneDati32Bit
 
                         If sMisuraPubblica = "S" Then
 
-                            SQL = SQL & "isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
+                            SQL = SQL & "isnull(convert(decimal(18," & nDecimali & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
                         Else
-                            SQL = SQL & "isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
+                            SQL = SQL & "isnull(convert(decimal(18," & nDecimali & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
                         End If
                         SQL = SQL & " from " & sDB & ".." & sTabella
 
@@ -451,7 +451,7 @@ Module EstrazioneDati32Bit
 
                         ' SerieTemporale supplies every timestamp in the range. The left join
                         ' keeps slots with no reading, which come out as -9999 with Stato -2.
-                        SQL = "select distinct convert(varchar, A.Data, 121) as data, isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
+                        SQL = "select distinct convert(varchar, A.Data, 121) as data, isnull(convert(decimal(18," & nDecimali & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
 
                         SQL = SQL & " from ( "
 
@@ -825,29 +825,29 @@ Module EstrazioneDati32Bit
 
                     If bExport Then
 
-                        Dim nTipoOnda As Integer
+                        Dim nDecimali As Integer
 
                         'Qui gestisco il caso delle misure , decidere come gestire
 
                         If sIdTipoSensore = 161 Or sIdTipoSensore = 162 Or sIdTipoSensore = 181 Or sIdTipoSensore = 182 Then
 
-                            nTipoOnda = 3
+                            nDecimali = 3
 
                         ElseIf sIdTipoSensore = 164 Or sIdTipoSensore = 183 Then
 
-                            nTipoOnda = 2
+                            nDecimali = 2
 
                         ElseIf sIdTipoStazione = 5 Then
 
-                            nTipoOnda = 6 'aerosol pm10
+                            nDecimali = 6 'aerosol pm10
 
                         ElseIf sIdTipoSensore = 10 Then
 
-                            nTipoOnda = 0 'pluviometri
+                            nDecimali = 0 'pluviometri
 
                         Else
 
-                            nTipoOnda = 1
+                            nDecimali = 1
 
                         End If
 
@@ -861,9 +861,9 @@ Module EstrazioneDati32Bit
 
                                 If sMisuraPubblica = "S" Then
 
-                                    SQL = SQL & "isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
+                                    SQL = SQL & "isnull(convert(decimal(18," & nDecimali & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
                                 Else
-                                    SQL = SQL & "isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
+                                    SQL = SQL & "isnull(convert(decimal(18," & nDecimali & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
                                 End If
 
                                 SQL = SQL & " from " & sDB & ".." & sTabella
@@ -890,10 +890,10 @@ Module EstrazioneDati32Bit
 
                                 If sMisuraPubblica = "S" Then
 
-                                    SQL = SQL & "isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
+                                    SQL = SQL & "isnull(convert(decimal(18," & nDecimali & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
                                 Else
-                                    SQL = SQL & "isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
+                                    SQL = SQL & "isnull(convert(decimal(18," & nDecimali & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
                                 End If
 
                                 SQL = SQL & " from " & sDB & ".." & sTabella
@@ -918,10 +918,10 @@ Module EstrazioneDati32Bit
 
                                 If sMisuraPubblica = "S" Then
 
-                                    SQL = SQL & "isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
+                                    SQL = SQL & "isnull(convert(decimal(18," & nDecimali & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
                                 Else
-                                    SQL = SQL & "isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
+                                    SQL = SQL & "isnull(convert(decimal(18," & nDecimali & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
                                 End If
 
                                 SQL = SQL & " from ( "
@@ -958,10 +958,10 @@ Module EstrazioneDati32Bit
 
                                 If sMisuraPubblica = "S" Then
 
-                                    SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
+                                    SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
                                 Else
-                                    SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
+                                    SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
                                 End If
 
                                 SQL = SQL & " from ( "
@@ -1195,29 +1195,29 @@ Module EstrazioneDati32Bit
 
                             If bExport Then
 
-                                Dim nTipoOnda As Integer
+                                Dim nDecimali As Integer
 
                                 'Qui gestisco il caso delle misure , decidere come gestire
 
                                 If sIdTipoSensore = 161 Or sIdTipoSensore = 162 Or sIdTipoSensore = 181 Or sIdTipoSensore = 182 Then
 
-                                    nTipoOnda = 3
+                                    nDecimali = 3
 
                                 ElseIf sIdTipoSensore = 164 Or sIdTipoSensore = 183 Then
 
-                                    nTipoOnda = 2
+                                    nDecimali = 2
 
                                 ElseIf sIdTipoStazione = 5 Then
 
-                                    nTipoOnda = 6 'aerosol pm10
+                                    nDecimali = 6 'aerosol pm10
 
                                 ElseIf sIdTipoSensore = 10 Then
 
-                                    nTipoOnda = 0 'pluviometri
+                                    nDecimali = 0 'pluviometri
 
                                 Else
 
-                                    nTipoOnda = 1
+                                    nDecimali = 1
 
                                 End If
 
@@ -1233,10 +1233,10 @@ Module EstrazioneDati32Bit
                                             ' 5.1 and 4.0 give one row of 5.1. If a day's rows
                                             ' carry different Stato values, one row per Stato is
                                             ' kept, each with the same max.
-                                            SQL = "select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal(15," & nTipoOnda & "), max (A1.valore * REM_Anagrafica.dbo.cp_convFatt(@IdSensore)) over(partition by convert(varchar,Data,111))), -9999) as Valore, "
+                                            SQL = "select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal(15," & nDecimali & "), max (A1.valore * REM_Anagrafica.dbo.cp_convFatt(@IdSensore)) over(partition by convert(varchar,Data,111))), -9999) as Valore, "
 
                                         Else
-                                            SQL = "select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal(15," & nTipoOnda & "), max (A1.valore) over(partition by convert(varchar,Data,111))), -9999) as Valore, "
+                                            SQL = "select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal(15," & nDecimali & "), max (A1.valore) over(partition by convert(varchar,Data,111))), -9999) as Valore, "
                                         End If
 
                                     ElseIf nIdFunzione = 13 Then
@@ -1245,10 +1245,10 @@ Module EstrazioneDati32Bit
 
                                             ' Funzione 13: same shape as 12 but with the daily
                                             ' minimum, so the example above gives 3.2.
-                                            SQL = "select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal(15," & nTipoOnda & "), min(A1.valore * REM_Anagrafica.dbo.cp_convFatt(@IdSensore)) over(partition by convert(varchar,Data,111))), -9999) as Valore, "
+                                            SQL = "select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal(15," & nDecimali & "), min(A1.valore * REM_Anagrafica.dbo.cp_convFatt(@IdSensore)) over(partition by convert(varchar,Data,111))), -9999) as Valore, "
 
                                         Else
-                                            SQL = "select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal(15," & nTipoOnda & "), min(A1.valore) over(partition by convert(varchar,Data,111))), -9999) as Valore, "
+                                            SQL = "select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal(15," & nDecimali & "), min(A1.valore) over(partition by convert(varchar,Data,111))), -9999) as Valore, "
                                         End If
 
                                     Else
@@ -1259,10 +1259,10 @@ Module EstrazioneDati32Bit
 
                                         If sMisuraPubblica = "S" Then
 
-                                            SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), A1.Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, "
+                                            SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), A1.Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, "
 
                                         Else
-                                            SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, "
+                                            SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), Valore),-9999) as valore, "
                                         End If
 
                                     End If
@@ -1310,28 +1310,28 @@ Module EstrazioneDati32Bit
 
                                         If sMisuraPubblica = "S" Then
 
-                                            SQL = SQL & "  select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal (18, " & nTipoOnda & "),  max(Valore*REM_Anagrafica.dbo.cp_convFatt(@IdSensore)) over(partition by convert(varchar,Data,111))) , -9999) as Valore,"
+                                            SQL = SQL & "  select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal (18, " & nDecimali & "),  max(Valore*REM_Anagrafica.dbo.cp_convFatt(@IdSensore)) over(partition by convert(varchar,Data,111))) , -9999) as Valore,"
 
                                         Else
-                                            SQL = SQL & "  select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal (18, " & nTipoOnda & "),  max(Valore) over(partition by convert(varchar,Data,111))), -9999) as Valore,"
+                                            SQL = SQL & "  select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal (18, " & nDecimali & "),  max(Valore) over(partition by convert(varchar,Data,111))), -9999) as Valore,"
                                         End If
 
                                     ElseIf nIdFunzione = 13 Then
 
                                         If sMisuraPubblica = "S" Then
-                                            SQL = SQL & "  select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal (18, " & nTipoOnda & "),  min(Valore*REM_Anagrafica.dbo.cp_convFatt(@IdSensore)) over(partition by convert(varchar,Data,111))) , -9999) as Valore,"
+                                            SQL = SQL & "  select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal (18, " & nDecimali & "),  min(Valore*REM_Anagrafica.dbo.cp_convFatt(@IdSensore)) over(partition by convert(varchar,Data,111))) , -9999) as Valore,"
 
                                         Else
-                                            SQL = SQL & "  select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal (18, " & nTipoOnda & "),  min(Valore) over(partition by convert(varchar,Data,111))), -9999) as Valore,"
+                                            SQL = SQL & "  select distinct A1.idSensore, convert(varchar,Data,111)  as Data, isnull(convert(decimal (18, " & nDecimali & "),  min(Valore) over(partition by convert(varchar,Data,111))), -9999) as Valore,"
                                         End If
 
                                     Else
                                         SQL = SQL & "select A1.idSensore, convert(varchar,Data,111)  as Data,"
 
                                         If sMisuraPubblica = "S" Then
-                                            SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), A1.Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, "
+                                            SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), A1.Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, "
                                         Else
-                                            SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, "
+                                            SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), Valore),-9999) as valore, "
                                         End If
 
                                     End If
@@ -1550,29 +1550,29 @@ Module EstrazioneDati32Bit
 
                             If bExport Then
 
-                                Dim nTipoOnda As Integer
+                                Dim nDecimali As Integer
 
                                 'Qui gestisco il caso delle misure , decidere come gestire
 
                                 If sIdTipoSensore = 161 Or sIdTipoSensore = 162 Or sIdTipoSensore = 181 Or sIdTipoSensore = 182 Then
 
-                                    nTipoOnda = 3
+                                    nDecimali = 3
 
                                 ElseIf sIdTipoSensore = 164 Or sIdTipoSensore = 183 Then
 
-                                    nTipoOnda = 2
+                                    nDecimali = 2
 
                                 ElseIf sIdTipoStazione = 5 Then
 
-                                    nTipoOnda = 6 'aerosol pm10
+                                    nDecimali = 6 'aerosol pm10
 
                                 ElseIf sIdTipoSensore = 10 Then
 
-                                    nTipoOnda = 0 'pluviometri
+                                    nDecimali = 0 'pluviometri
 
                                 Else
 
-                                    nTipoOnda = 1
+                                    nDecimali = 1
 
                                 End If
 
@@ -1583,10 +1583,10 @@ Module EstrazioneDati32Bit
 
                                     If sMisuraPubblica = "S" Then
 
-                                        SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
+                                        SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
                                     Else
-                                        SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
+                                        SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
                                     End If
 
                                     SQL = SQL & " from " & sDB & ".." & sTabella
@@ -1605,10 +1605,10 @@ Module EstrazioneDati32Bit
 
                                     If sMisuraPubblica = "S" Then
 
-                                        SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
+                                        SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
                                     Else
-                                        SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
+                                        SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
                                     End If
 
                                     SQL = SQL & " from ( "
@@ -1906,21 +1906,21 @@ Module EstrazioneDati32Bit
             If bExport Then
 
                 ' Only three precision classes here: no station or rain-gauge cases.
-                Dim nTipoOnda As Integer
+                Dim nDecimali As Integer
 
                 'Qui gestisco il caso delle misure , decidere come gestire
 
                 If sIdTipoSensore = 161 Or sIdTipoSensore = 162 Or sIdTipoSensore = 181 Or sIdTipoSensore = 182 Then
 
-                    nTipoOnda = 3
+                    nDecimali = 3
 
                 ElseIf sIdTipoSensore = 164 Or sIdTipoSensore = 183 Then
 
-                    nTipoOnda = 2
+                    nDecimali = 2
 
                 Else
 
-                    nTipoOnda = 1
+                    nDecimali = 1
 
                 End If
 
@@ -1930,10 +1930,10 @@ Module EstrazioneDati32Bit
 
                     If sMisuraPubblica = "S" Then
 
-                        SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
+                        SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
                     Else
-                        SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
+                        SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
                     End If
 
                     SQL = SQL & " from ( select idSensore, Data, Valore, Stato,DataInserimento  from  " & sDB & ".." & sTabella
@@ -1962,10 +1962,10 @@ Module EstrazioneDati32Bit
 
                     If sMisuraPubblica = "S" Then
 
-                        SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
+                        SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), Valore* REM_Anagrafica.dbo.cp_convFatt(@IdSensore)),-9999) as valore, isnull(Stato,-2) as Stato"
 
                     Else
-                        SQL = SQL & " isnull(convert(decimal(18," & nTipoOnda & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
+                        SQL = SQL & " isnull(convert(decimal(18," & nDecimali & "), Valore),-9999) as valore, isnull(Stato,-2) as Stato"
                     End If
 
                     SQL = SQL & " from ( "
