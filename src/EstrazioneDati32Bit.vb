@@ -222,7 +222,7 @@ Module EstrazioneDati32Bit
                 End If
                 lDr.Close()
                 lCmd = Nothing
-            Catch lttErr As Exception
+            Catch ex As Exception
                 ScriviLog("Tavola di Versioning non presente: impossibile effettuare il confronto")
                 End
             End Try
