@@ -259,10 +259,6 @@ Module EstrazioneDati32Bit
 
         dArrivo = Linea(3)
 
-        Dim sTime As String
-
-        sTime = Format(Now, "yyyyMMdd_HHMMss")
-
 #Region "Estrazione misure"
 
         ' Measurements: fixed period 5 in the area chosen from the end date. The first registry
