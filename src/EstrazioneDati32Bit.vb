@@ -485,14 +485,14 @@ Module EstrazioneDati32Bit
 
                     Do While Dr.Read
 
-                        Riga = CStr(sIdSensore & vbTab & Dr("data"))
+                        Riga = sIdSensore & vbTab & Dr("data")
 
                         ' The -9999 comes from the isnull in the query, so it marks a slot with no
                         ' stored value. A stored reading that is exactly -9999 is written as a gap
                         ' too.
                         If Dr("Valore") = -9999 Then
 
-                            Riga = Riga & vbTab & Replace(CStr(fValoreBuchi), ",", ".")
+                            Riga = Riga & vbTab & Replace(fValoreBuchi, ",", ".")
 
                         ElseIf Dr("Stato") >= 0 Then
 
@@ -999,11 +999,11 @@ Module EstrazioneDati32Bit
 
                         Do While Dr.Read
 
-                            Riga = CStr(sIdSensore & vbTab & Dr("data"))
+                            Riga = sIdSensore & vbTab & Dr("data")
 
                             If Dr("Valore") = -9999 Then
 
-                                Riga = Riga & vbTab & Replace(CStr(fValoreBuchi), ",", ".")
+                                Riga = Riga & vbTab & Replace(fValoreBuchi, ",", ".")
 
                             ElseIf Dr("Stato") >= 0 Then
 
@@ -1373,11 +1373,11 @@ Module EstrazioneDati32Bit
 
                                 Do While Dr.Read
 
-                                    Riga = CStr(sIdSensore & vbTab & Dr("data"))
+                                    Riga = sIdSensore & vbTab & Dr("data")
 
                                     If Dr("Valore") = -9999 Then
 
-                                        Riga = Riga & vbTab & Replace(CStr(fValoreBuchi), ",", ".")
+                                        Riga = Riga & vbTab & Replace(fValoreBuchi, ",", ".")
 
                                     ElseIf Dr("Stato") >= 0 Then
 
@@ -1651,11 +1651,11 @@ Module EstrazioneDati32Bit
 
                                 Do While Dr.Read
 
-                                    Riga = CStr(sIdSensore & vbTab & Dr("data"))
+                                    Riga = sIdSensore & vbTab & Dr("data")
 
                                     If Dr("Valore") = -9999 Then
 
-                                        Riga = Riga & vbTab & Replace(CStr(fValoreBuchi), ",", ".")
+                                        Riga = Riga & vbTab & Replace(fValoreBuchi, ",", ".")
 
                                     ElseIf Dr("Stato") >= 0 Then
 
@@ -2011,11 +2011,11 @@ Module EstrazioneDati32Bit
 
                 Do While Dr.Read
 
-                    Riga = CStr(sIdSensore & vbTab & Dr("data"))
+                    Riga = sIdSensore & vbTab & Dr("data")
 
                     If Dr("Valore") = -9999 Then
 
-                        Riga = Riga & vbTab & Replace(CStr(fValoreBuchi), ",", ".")
+                        Riga = Riga & vbTab & Replace(fValoreBuchi, ",", ".")
 
                     ElseIf Dr("Stato") >= 0 Then
 
