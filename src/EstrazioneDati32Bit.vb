@@ -519,7 +519,7 @@ Module EstrazioneDati32Bit
 
                         ' Optional fourth column. A line is sensor TAB timestamp TAB value, plus
                         ' TAB Stato when StatoDato is "S".
-                        If sStatoDato = "S" Then Riga = Riga & Chr(9) & Dr("Stato")
+                        If sStatoDato = "S" Then Riga = Riga & vbTab & Dr("Stato")
 
                         objSW.WriteLine(Riga)
 
@@ -1023,7 +1023,7 @@ Module EstrazioneDati32Bit
 
                             End If
 
-                            If sStatoDato = "S" Then Riga = Riga & Chr(9) & Dr("Stato")
+                            If sStatoDato = "S" Then Riga = Riga & vbTab & Dr("Stato")
 
                             objSW.WriteLine(Riga)
 
@@ -1397,7 +1397,7 @@ Module EstrazioneDati32Bit
 
                                     End If
 
-                                    If sStatoDato = "S" Then Riga = Riga & Chr(9) & Dr("Stato")
+                                    If sStatoDato = "S" Then Riga = Riga & vbTab & Dr("Stato")
 
                                     objSW.WriteLine(Riga)
 
@@ -1675,7 +1675,7 @@ Module EstrazioneDati32Bit
 
                                     End If
 
-                                    If sStatoDato = "S" Then Riga = Riga & Chr(9) & Dr("Stato")
+                                    If sStatoDato = "S" Then Riga = Riga & vbTab & Dr("Stato")
 
                                     objSW.WriteLine(Riga)
 
@@ -2035,7 +2035,7 @@ Module EstrazioneDati32Bit
 
                     End If
 
-                    If sStatoDato = "S" Then Riga = Riga & Chr(9) & Dr("Stato")
+                    If sStatoDato = "S" Then Riga = Riga & vbTab & Dr("Stato")
 
                     objSW.WriteLine(Riga)
 
